@@ -1,0 +1,6 @@
+Namespace ASP
+    ' The application class; Global.asax inherits it.
+    Public Class GlobalParam
+        Inherits System.Web.HttpApplication
+    End Class
+End Namespace

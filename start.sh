@@ -9,10 +9,10 @@ if [ ! -d "$run/db" ]; then
   mysql_install_db --no-defaults --user=root --datadir="$run/db" --auth-root-authentication-method=normal --skip-test-db >"$run/db.log"
 fi
 if ! pgrep -f "datadir=$run/db" >/dev/null; then
-  setsid mariadbd --no-defaults --user=root --datadir="$run/db" --socket="$run/db.sock" --port=3306 --bind-address=127.0.0.1 >>"$run/db.log" 2>&1 &
+  setsid mariadbd --no-defaults --user=root --datadir="$run/db" --socket="$run/db.sock" --port=3306 --bind-address=127.0.0.1 --character-set-server=utf8mb4 >>"$run/db.log" 2>&1 &
 fi
 until mysql -uroot -S "$run/db.sock" -e '' 2>/dev/null; do sleep 1; done
-mysql -uroot -S "$run/db.sock" -e "CREATE DATABASE IF NOT EXISTS pos CHARACTER SET utf8mb4;
+mysql -uroot -S "$run/db.sock" -e "CREATE DATABASE IF NOT EXISTS pos;
   CREATE USER IF NOT EXISTS 'pos'@'127.0.0.1' IDENTIFIED BY 'pos'; GRANT ALL ON pos.* TO 'pos'@'127.0.0.1';"
 mysql -uroot -S "$run/db.sock" pos <src/schema.sql
 if ! pgrep -f "fastcgi-mono-server4.exe /applications=/:$PWD/src" >/dev/null; then

@@ -1,7 +1,7 @@
 <%@ Page AutoEventWireup="false" Inherits="MediaPlayer_Media_Setup" %>
 <!DOCTYPE html>
 <html>
-<head runat="server"><title>Media files</title></head>
+<head runat="server"><meta charset="utf-8" /><title>Media files</title></head>
 <body>
 <form id="form1" runat="server">
 <a href="addfile.aspx">Add media file</a>

@@ -32,6 +32,6 @@ http {
   }
 }
 CONF
-pgrep -f "nginx -c $run/nginx.conf" >/dev/null || setsid nginx -c "$run/nginx.conf" >/dev/null 2>&1 &
+pgrep -f "nginx -c $run/nginx.conf" >/dev/null || { setsid nginx -c "$run/nginx.conf" >/dev/null 2>&1 & }
 until curl -sf -o /dev/null http://127.0.0.1:8080/addfile.aspx; do sleep 1; done
 echo "The site is up: http://127.0.0.1:8080/addfile.aspx"

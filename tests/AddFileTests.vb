@@ -119,6 +119,7 @@ Public Class AddFileTests
 
     <Fact>
     Public Sub AnotherFileTypeIsRefused()
+        File.Delete(Path.Combine(MediaFiles, "notes.txt"))
         Dim count As Object = Db("SELECT COUNT(*) FROM mediaplayer").Rows(0)(0)
         Dim page As String = PostText("addfile.aspx", {"txtMediaName", "text", "txtStartDate", "01/12/2026", "btSaveNews", "Save"}, "notes.txt")
         Assert.Contains("<span id=""StrErrFileUpload"">คุณเลือกไฟล์ไม่ถูกต้อง </span>", page)

@@ -100,9 +100,9 @@ Public Class MediaPlayer_Media_AddFile
         Dim maxID As Integer = 0
 
         dt = ListShop()
-        maxID = ListMaxID()
 
         objTrans = objCnn.BeginTransaction(IsolationLevel.Serializable)
+        maxID = ListMaxID()
         Try
 
             Dim dateStr() As String

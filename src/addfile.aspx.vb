@@ -132,7 +132,7 @@ Public Class MediaPlayer_Media_AddFile
             StrErrFileUpload.InnerHtml = ""
             FileName = System.IO.Path.GetFileName(myFile1.FileName)
             Extfile = System.IO.Path.GetExtension(FileName).ToLower()
-            If CheckFile(Extfile) = False Then
+            If myFile1.HasFile AndAlso CheckFile(Extfile) = False Then
                 StrErrFileUpload.InnerHtml = "คุณเลือกไฟล์ไม่ถูกต้อง "
                 Exit Sub
             End If

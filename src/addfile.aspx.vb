@@ -140,6 +140,7 @@ Public Class MediaPlayer_Media_AddFile
             strPhy = Request.PhysicalApplicationPath
             strPhy = strPhy & "\mediafiles\"
             If myFile1.HasFile = True Then
+                If System.IO.File.Exists(strPhy & FileName) Then FileName = maxID & "_" & FileName
                 strPhy = strPhy & FileName
                 myFile1.SaveAs(strPhy)
             Else
@@ -316,6 +317,7 @@ Public Class MediaPlayer_Media_AddFile
                     StrErrFileUpload.InnerHtml = "คุณเลือกไฟล์ไม่ถูกต้อง "
                     Exit Sub
                 End If
+                If System.IO.File.Exists(strPhy & FileName) Then FileName = maxID & "_" & FileName
                 strPhy = strPhy & FileName
                 myFile1.SaveAs(strPhy)
             Else

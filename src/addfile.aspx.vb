@@ -50,7 +50,7 @@ Public Class MediaPlayer_Media_AddFile
         objCnn = objDB.EstablishConnection
 
 
-        If CDbl(Request.QueryString("Action")) = 1 Then
+        If Request.QueryString("Action") = 1 Then
             Dim dt As DataTable
             Dim mediaID As Integer = 0
             btnUpdate.Visible = True

@@ -114,8 +114,6 @@ Public Class MediaPlayer_Media_AddFile
             Dim eDate As Date
             Dim strEDate As String
 
-            dateStr = New String(2) {}
-
             dateStr = txtStartDate.Text.Split("/"c)
             sDate = New Date(CInt(dateStr(2)), CInt(dateStr(1)), CInt(dateStr(0)))
             strSDate = DbUtils.FormatDate(sDate)
@@ -251,7 +249,6 @@ Public Class MediaPlayer_Media_AddFile
 
     Private Function ListMaxID() As Integer
         Dim dt As DataTable
-        Dim strSQL As String = ""
         Dim maxID As Integer = 0
         dt = objDB.List("SELECT MAX(mediaid)as ID FROM mediaplayer", objCnn)
         If IsDBNull(dt.Rows(0).Item("id")) Then
@@ -289,8 +286,6 @@ Public Class MediaPlayer_Media_AddFile
             Dim Extfile As String
             Dim eDate As Date
             Dim strEDate As String
-
-            dateStr = New String(2) {}
 
             dateStr = txtStartDate.Text.Split("/"c)
             sDate = New Date(CInt(dateStr(2)), CInt(dateStr(1)), CInt(dateStr(0)))

@@ -269,10 +269,10 @@ Public Class MediaPlayer_Media_AddFile
     Protected Sub btnUpdate_Click(sender As Object, e As EventArgs) Handles btnUpdate.Click
         Dim objTrans As MySqlTransaction
         Dim dt As DataTable
-        Dim maxID As Integer = 0
+        Dim mediaID As Integer = 0
 
         dt = ListShop()
-        maxID = CInt(Request.QueryString("mediaid"))
+        mediaID = CInt(Request.QueryString("mediaid"))
 
         objTrans = objCnn.BeginTransaction(IsolationLevel.Serializable)
 
@@ -312,7 +312,7 @@ Public Class MediaPlayer_Media_AddFile
                     StrErrFileUpload.InnerHtml = "คุณเลือกไฟล์ไม่ถูกต้อง "
                     Exit Sub
                 End If
-                If System.IO.File.Exists(strPhy & FileName) Then FileName = maxID & "_" & FileName
+                If System.IO.File.Exists(strPhy & FileName) Then FileName = mediaID & "_" & FileName
                 strPhy = strPhy & FileName
                 myFile1.SaveAs(strPhy)
             Else
@@ -320,7 +320,7 @@ Public Class MediaPlayer_Media_AddFile
                 FileName = hdmediafile.Value
             End If
 
-            Updatemedia(objCnn, objDB, objTrans, maxID, FileName, txtMediaName.Text, strSDate, strEDate, CInt(Session("StaffID")))
+            Updatemedia(objCnn, objDB, objTrans, mediaID, FileName, txtMediaName.Text, strSDate, strEDate, CInt(Session("StaffID")))
 
             objTrans.Commit()
             msgResult.InnerHtml = "บันทึกแก้ไขเรียบร้อยแล้ว"
